@@ -1,0 +1,61 @@
+Imports System.IO
+''' <summary>
+''' Reads only wpt waypoints from GPX. Routes and tracks are not read.
+''' </summary>
+Public Class GPXImporter
+    Inherits BaseImporter
+
+    Public Overrides Function Import(ByVal pois As POICollection) As Boolean
+        Dim nfi2 As New Globalization.NumberFormatInfo
+        nfi2.NumberDecimalSeparator = "."
+        Dim nfi As Globalization.NumberFormatInfo = nfi2
+        Dim n As Integer = 1
+        MyBase.Import(pois)
+        Try
+            OnProgressStatus(New ImportFactoryEventArgs(loadStatus.Loading, pois.FileName))
+
+            Using sr As New IO.StreamReader(pois.FileName)
+
+                Dim righe As String = sr.ReadToEnd
+
+                ' clean header file
+                Dim i As Integer
+                ' Replaces the opening gpx tag with a bare <gpx> to drop its default namespace, so
+                ' "wpt" and "name" match. The original tag must end with `">`, and no earlier `">`
+                ' may appear.
+                i = righe.IndexOf("<gpx")
+                righe = righe.Remove(i, righe.IndexOf(""">") - i + 2)
+                righe = righe.Insert(i, "<gpx>")
+
+                Dim gpx As XDocument = XDocument.Parse(righe)
+
+
+                Dim qu = From item In gpx.Descendants("wpt") _
+                 Select item
+
+                For Each placemark As XElement In qu
+                    ' A waypoint without a name element throws here and aborts the import.
+                    Dim name As String = placemark.Element("name").Value
+                    If placemark.Name.LocalName = "wpt" Then
+                        ' Both values are attributes parsed with '.' decimals. AddPOI takes lon
+                        ' before lat.
+                        Dim lat As Double = Double.Parse(placemark.Attribute("lat").Value, nfi)
+                        Dim lon As Double = Double.Parse(placemark.Attribute("lon").Value, nfi)
+                        pois.AddPOI(n, lon, lat, name)
+                        n = n + 1
+                    End If
+                    DoReportProgress(n, qu.Count)
+                Next
+            End Using
+            DoReportProgress(1, 1)
+
+        Catch ex As Exception
+            OnProgressStatus(New ImportFactoryEventArgs(loadStatus.LoadError, ex.Message))
+            Return False
+        End Try
+        OnProgressStatus(New ImportFactoryEventArgs(loadStatus.Finished, pois.FileName))
+        Return True
+    End Function
+
+
+End Class
