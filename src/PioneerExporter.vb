@@ -33,7 +33,7 @@ Public Class PioneerExporter
                         ' Type and speed come from the group, so every record carries the same two
                         ' bytes; with no SortCam both stay 0.
                         If Not IsNothing(pois.GroupInfo.SortCam) Then
-                            Select Case GroupInfo.SortCam
+                            Select Case pois.GroupInfo.SortCam
                                 Case CamTypes.Fixed
                                     eView = 1
                                 Case CamTypes.Trafic
