@@ -39,7 +39,8 @@ Public Class ASCImporter
                     If s.StartsWith(";") = False And s.Length > 10 Then
                         s2 = s.Split(","c)
                         s3 = ""
-                        If s2.Length >= 3 Then
+                        ' A ';' among the first two comma fields marks the ';' form.
+                        If s2.Length >= 3 AndAlso Not (s2(0) & s2(1)).Contains(";") Then
                             ' Example: "4.89,52.37,Cam A" gives longitude 4.89 and latitude 52.37.
                             ' Any remaining fields are rejoined with commas to form the name, and
                             ' double quotes are removed.
@@ -56,8 +57,8 @@ Public Class ASCImporter
                             pois.AddPOI(key, r, d, s3)
                             key = key + 1
                         Else
-                            ' This branch handles lines with fewer than three comma fields, for
-                            ' example "4,89;52,37;Cam".
+                            ' This branch handles the ';' form, for example "4,89;52,37;Cam B", and
+                            ' lines with fewer than three comma fields.
                             s2 = s.Split(";"c)
                             If s2.Length >= 3 Then
                                 ' A value that fails to parse throws and ends the whole import

@@ -448,7 +448,11 @@ Public Class POIConnect
             _log.Debug(String.Format("Pioneer() - Scanning"))
         End If
         Dim oDev As PioneerDevice = Nothing
-        IO.File.Exists(drive.RootDirectory.ToString & "\POI\speedcam\SpeedcamUpdates.spb")
+        Dim speedcamPath As String = drive.RootDirectory.ToString & "\POI\speedcam\"
+        If IO.File.Exists(speedcamPath & "SpeedcamUpdates.spb") Then
+            oDev = New PioneerDevice(speedcamPath, "Pioneer", "")
+            oDev.DriveLetter = drive.RootDirectory.Name
+        End If
 
         Return oDev
     End Function

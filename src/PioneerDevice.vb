@@ -39,7 +39,7 @@ Public Class PioneerDevice
 
       ' The file name is fixed, so each export overwrites the previous one. _mapPath must end
       ' with a separator.
-      pois.FileName = _mapPath + "SpeedcamUpdates.sbp"
+      pois.FileName = _mapPath + "SpeedcamUpdates.spb"
 
       b = Exporter.Export(pois)
 

@@ -35,8 +35,9 @@ Public Class Route66
       ReDim bytearray((LenghtByte - 1))
 
       prefsStream.Read(bytearray, 0, LenghtByte)
-      ' Only the map file's base name is kept, so POIs go to <drive>pois\<map name>\.
-      _mapPath = drive + "pois\" + System.IO.Path.GetFileNameWithoutExtension(System.Text.Encoding.Default.GetString(bytearray)) + "\"
+      ' Only the map file's base name is kept, so POIs go to pois\<map name>\ in the drive folder,
+      ' which may come without a closing separator.
+      _mapPath = IO.Path.Combine(drive, "pois\") + System.IO.Path.GetFileNameWithoutExtension(System.Text.Encoding.Default.GetString(bytearray)) + "\"
       _brand = "Route66"
       _deviceName = "Route 66"
     Catch ex As Exception
