@@ -83,7 +83,7 @@ Public MustInherit Class NavDevice
 
     Public ReadOnly Property Type() As String
         Get
-            Return _type
+            Return _deviceType
         End Get
     End Property
 
