@@ -2,8 +2,17 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Module Helpers
+    ''' <summary>The tests' files lie under one folder, which each run empties first.</summary>
+    Private ReadOnly Base As String = EmptyBase()
+
+    Private Function EmptyBase() As String
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "detector-tests")
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Return folder
+    End Function
+
     Function NewFolder() As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "detector-" & Guid.NewGuid().ToString("N"))
+        Dim folder As String = Path.Combine(Base, Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Return folder
     End Function
