@@ -99,6 +99,17 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Sub A_record_that_runs_past_the_end_ends_in_LoadError()
+        For Each file As String In {Put(_folder, "long.ov2", Bytes(CByte(2), 100, 0, 0, "x")), Put(_folder, "short.upd", New Byte(79 + 40) {})}
+            Dim statuses As New List(Of loadStatus)
+            Dim importer As BaseImporter = ImportFactory.CreateImporter(Path.GetExtension(file))
+            AddHandler importer.ProgressStatus, Sub(sender, e) statuses.Add(e.Status)
+            Assert.False(importer.Import(New POICollection With {.FileName = file}))
+            Assert.Contains(loadStatus.LoadError, statuses)
+        Next
+    End Sub
+
+    <Fact>
     Sub Loading_carries_the_collection_and_progress_reaches_the_caller()
         Dim importer As BaseImporter = ImportFactory.CreateImporter(".asc")
         Dim loading As ImportFactoryEventArgs = Nothing

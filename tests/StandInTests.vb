@@ -74,6 +74,8 @@ Public Class StandInTests
         Assert.Equal(folder, settings.GetValue("Directory"))
         Assert.True(garmin.CopyFiles(Cams()))
         AssertCams(Import(Path.Combine(Path.GetTempPath(), "garmin", "cams.csv")))
+        ' Later runs find the settings and only point them at this device and folder again.
+        Assert.True(garmin.Start(), garmin.ResultCopyFiles)
 
         Registry.LocalMachine.DeleteSubKeyTree(POILoaderKey)
         Assert.False(garmin.Start())
