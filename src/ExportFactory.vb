@@ -1,8 +1,8 @@
 Public Class ExportFactory
 
     ''' <summary>
-    ''' Expects the extension with its leading dot; case is ignored. The type chooses among the
-    ''' layouts of one extension. Unknown extensions return Nothing, so callers must check.
+    ''' Expects the extension with its leading dot; case is ignored. The type names the program the
+    ''' file is for. Unknown extensions return Nothing, so callers must check.
     ''' </summary>
     Public Shared Function CreateExporter(ByVal extension As String, ByVal type As eFileType) As BaseExporter
         Select Case extension.ToLower
