@@ -11,7 +11,8 @@ Module Program
         connect.FindNavigation(args(0))
 
         Dim pois As New POICollection With {.FileName = Path.GetFullPath(args(1)), .Text = Path.GetFileNameWithoutExtension(args(1))}
-        If File.Exists(Path.ChangeExtension(pois.FileName, ".bmp")) Then pois.imgBytes = File.ReadAllBytes(Path.ChangeExtension(pois.FileName, ".bmp"))
+        Dim bmp As String = Path.ChangeExtension(pois.FileName, ".bmp")
+        If File.Exists(bmp) Then pois.imgBytes = File.ReadAllBytes(bmp)
         Dim importer As BaseImporter = ImportFactory.CreateImporter(Path.GetExtension(pois.FileName))
         If importer Is Nothing OrElse Not importer.Import(pois) Then
             Console.WriteLine("cannot import {0}", args(1))
