@@ -48,8 +48,8 @@ Public Class CSVImporter
                             Case Navtype.navio
                                 ' GPS Name Longitude Latitude
                                 POyName = cols(0).Replace("""", "")
-                                POydX = Double.Parse(cols(1), nfi2)
-                                POydY = Double.Parse(cols(2), nfi2)
+                                POydY = Double.Parse(cols(1), nfi2)
+                                POydX = Double.Parse(cols(2), nfi2)
 
                             Case Navtype.miomap
                                 POyName = cols(0).Replace("""", "")
@@ -58,7 +58,7 @@ Public Class CSVImporter
 
                         End Select
                         ' AddPOI takes longitude first, so POydY becomes the longitude. It comes
-                        ' from column 0 for garmin and navman, and from column 2 for navio and
+                        ' from column 0 for garmin and navman, column 1 for navio and column 2 for
                         ' miomap.
                         pois.AddPOI(key, POydY, POydX, POyName)
                         key = key + 1

@@ -19,23 +19,20 @@ Public Class GPXImporter
                 Dim righe As String = sr.ReadToEnd
 
                 ' clean header file
-                Dim i As Integer
-                ' Replaces the opening gpx tag with a bare <gpx> to drop its default namespace, so
-                ' "wpt" and "name" match. The original tag must end with `">`, and no earlier `">`
-                ' may appear.
-                i = righe.IndexOf("<gpx")
-                righe = righe.Remove(i, righe.IndexOf(""">") - i + 2)
-                righe = righe.Insert(i, "<gpx>")
-
+                ' Takes every element out of its namespace once parsed, so "wpt" and "name" match
+                ' and the prefixes that the root declares stay declared.
                 Dim gpx As XDocument = XDocument.Parse(righe)
+                For Each element As XElement In gpx.Descendants()
+                    element.Name = element.Name.LocalName
+                Next
 
 
                 Dim qu = From item In gpx.Descendants("wpt") _
                  Select item
 
                 For Each placemark As XElement In qu
-                    ' A waypoint without a name element throws here and aborts the import.
-                    Dim name As String = placemark.Element("name").Value
+                    ' A waypoint without a name element gets an empty name.
+                    Dim name As String = If(placemark.Element("name")?.Value, "")
                     If placemark.Name.LocalName = "wpt" Then
                         ' Both values are attributes parsed with '.' decimals. AddPOI takes lon
                         ' before lat.

@@ -45,11 +45,10 @@ Public Class UPIImporter
             Dim fs As New FileStream(pois.FileName, FileMode.Open, FileAccess.Read, FileShare.None)
 
             FileLength = fs.Length
-            ' Returns False without raising LoadError or Finished.
+            br = New BinaryReader(fs)
+            ' Returns False without raising LoadError or Finished; Finally closes the file.
             If FileLength <= 0 Then Return False
             offset = 0
-
-            br = New BinaryReader(fs)
 
             '   First we read the header
             bRecordType = br.ReadByte
@@ -191,10 +190,9 @@ Public Class UPOIImporter
             Dim fs As New FileStream(pois.FileName, FileMode.Open, FileAccess.Read, FileShare.None)
 
             FileLength = fs.Length
+            br = New BinaryReader(fs)
             If FileLength <= 0 Then Return False
             offset = 0
-
-            br = New BinaryReader(fs)
 
             '   First we read the header
             bRecordType = br.ReadByte

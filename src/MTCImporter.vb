@@ -103,6 +103,7 @@ Public Class MTCImporter
                     DoReportProgress(currentPos, totalBytes)
                 End While
             Else
+                fs.Close()
                 Return False
             End If
 

@@ -29,11 +29,11 @@ Public Class Ov2Importer
             Dim fs As New FileStream(pois.FileName, FileMode.Open, FileAccess.Read, FileShare.None)
 
             FileLength = fs.Length
-
-            ' Return inside Try still runs Finally, so Finished is raised for an empty file too.
-            If FileLength <= 0 Then Return False
-
             br = New BinaryReader(fs)
+
+            ' Return inside Try still runs Finally, which closes the file and raises Finished for
+            ' an empty file too.
+            If FileLength <= 0 Then Return False
 
             '	While they are not at the end of the file
             While offset < FileLength
@@ -63,12 +63,13 @@ Public Class Ov2Importer
                     ' Type, length and both coordinates take 13 bytes; the last byte of the record
                     ' is left out of the description.
                     tmp_desc = Encoding.Default.GetString(br.ReadBytes(recordSize - 14))
+                    pois.AddPOI(id, lng, lat, tmp_desc)
+                    id = id + 1
                 End If
 
-                pois.AddPOI(id, lng, lat, tmp_desc)
+                ' Other record types, such as deleted ones, add no point.
                 DoReportProgress(offset, FileLength)
                 offset += recordSize
-                id = id + 1
             End While
 
             ' Forces the final 100 percent.

@@ -56,10 +56,10 @@ Public Class UPDImporter
             Dim fs As New FileStream(pois.FileName, FileMode.Open, FileAccess.Read, FileShare.None)
 
             FileLength = fs.Length
-
-            ' Returns False with no LoadError or Finished event.
-            If FileLength <= 0 Then Return False
             br = New BinaryReader(fs)
+
+            ' Returns False with no LoadError or Finished event; Finally closes the file.
+            If FileLength <= 0 Then Return False
             While offset < FileLength
                 ' Coordinates are in millionths of a degree, longitude first, e.g. 52370216 gives
                 ' 52.370216.

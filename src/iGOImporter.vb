@@ -32,7 +32,7 @@ Public Class iGOImporter
                 ' In an empty file s is Nothing, so ToLower below throws and the import reports
                 ' LoadError.
                 s = sr.ReadLine
-                If s.ToLower.Contains("speed") = False And s.ToLower.Contains("direction") And s.ToLower.Contains("dirtype") Then
+                If s.ToLower.Contains("speed") = False Or s.ToLower.Contains("direction") = False Or s.ToLower.Contains("dirtype") = False Then
                     Throw New Exception
                 End If
                 s = sr.ReadLine

@@ -9,9 +9,10 @@ Public Class ImportTests
     End Function
 
     <Fact>
-    Sub Ov2_reads_type2_records_and_passes_over_a_skipper()
+    Sub Ov2_reads_type2_records_and_passes_over_a_skipper_and_a_deleted_record()
         Dim skipper As Byte() = Bytes(CByte(1), 0, 0, 0, 0, 0)
-        AssertCams(Import(Put(_folder, "cams.ov2", Ov2Record(4.89, 52.37, "Cam A").Concat(skipper).Concat(Ov2Record(-3.5, 40.25, "Cam B")).ToArray())))
+        Dim deleted As Byte() = Bytes(CByte(0), 10, 0, CByte(0))
+        AssertCams(Import(Put(_folder, "cams.ov2", Ov2Record(4.89, 52.37, "Cam A").Concat(skipper).Concat(deleted).Concat(Ov2Record(-3.5, 40.25, "Cam B")).ToArray())))
     End Sub
 
     <Fact>
@@ -30,7 +31,7 @@ Public Class ImportTests
     <Fact>
     Sub Csv_tells_the_garmin_navio_and_miomap_layouts_apart()
         AssertCams(Import(Put(_folder, "garmin.csv", "4.89,52.37,""Cam A""" & vbLf & "-3.5,40.25,""Cam B""" & vbLf)))
-        AssertCams(Import(Put(_folder, "navio.csv", """Cam A"",52.37,4.89" & vbLf & """Cam B"",40.25,-3.5" & vbLf)))
+        AssertCams(Import(Put(_folder, "navio.csv", """Cam A"",4.89,52.37" & vbLf & """Cam B"",-3.5,40.25" & vbLf)))
         AssertCams(Import(Put(_folder, "miomap.csv", "Cam A,x,4.89,52.37,a,b,c" & vbLf & "Cam B,x,-3.5,40.25,a,b,c" & vbLf)))
     End Sub
 
@@ -52,9 +53,12 @@ Public Class ImportTests
     End Sub
 
     <Fact>
-    Sub Gpx_reads_waypoints()
-        AssertCams(Import(Put(_folder, "cams.gpx", "<?xml version=""1.0""?><gpx version=""1.1"" xmlns=""http://www.topografix.com/GPX/1/1"">" &
-            "<wpt lat=""52.37"" lon=""4.89""><name>Cam A</name></wpt><wpt lat=""40.25"" lon=""-3.5""><name>Cam B</name></wpt></gpx>")))
+    Sub Gpx_reads_waypoints_with_prefixed_extensions_and_without_a_name()
+        Dim pois = Import(Put(_folder, "cams.gpx", "<?xml version=""1.0""?><gpx version=""1.1"" xmlns=""http://www.topografix.com/GPX/1/1"" xmlns:x=""urn:x"">" &
+            "<wpt lat=""52.37"" lon=""4.89""><name>Cam A</name><extensions><x:speed>50</x:speed></extensions></wpt><wpt lat=""40.25"" lon=""-3.5""><name>Cam B</name></wpt>" &
+            "<wpt lat=""1.5"" lon=""2.5"" /></gpx>"))
+        AssertCams(New POICollection(pois.Take(2).ToList()))
+        AssertPoint(pois(2), 2.5, 1.5, "")
     End Sub
 
     <Fact>
