@@ -24,9 +24,9 @@ Public Class GPXExporter
                 xtw.WriteStartDocument()
 
                 xtw.WriteStartElement("gpx")
-                ' The Creator attribute carries the year at export time.
-                xtw.WriteAttributeString("Creator", "Copyright © 2003-" & Now.Year.ToString & " by routeware.example")
-                xtw.WriteAttributeString("Version", "1.1")
+                ' The creator attribute carries the year at export time.
+                xtw.WriteAttributeString("creator", "Copyright © 2003-" & Now.Year.ToString & " by routeware.example")
+                xtw.WriteAttributeString("version", "1.1")
                 xtw.WriteAttributeString("xmlns", "xsi", "http://www.w3.org/2000/xmlns/", "http://www.w3.org/2001/XMLSchema-instance")
                 xtw.WriteAttributeString("xmlns", "http://www.topografix.com/GPX/1/1")
                 For Each p As POI In pois

@@ -79,7 +79,7 @@ Public Class KMLExporter
                                 End Using
                             End Using
                         Catch ex As Exception
-
+                            Throw
                         End Try
                     End If
                     OnProgressStatus(New ExportFactoryEventArgs(saveStatus.Finished, pois.Text))

@@ -32,10 +32,10 @@ Public Class LMXExporter
                     xtw.WriteStartElement("lm", "landmark", Nothing)
                     xtw.WriteElementString("lm", "name", Nothing, p.Description)
                     xtw.WriteStartElement("lm", "coordinates", Nothing)
-                    ' FormatNumber rounds to 5 decimals and already returns a String, e.g.
-                    ' 52.123456 becomes "52.12346".
-                    xtw.WriteElementString("lm", "latitude", Nothing, FormatNumber(p.Latitude, 5, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault).ToString(nfi))
-                    xtw.WriteElementString("lm", "longitude", Nothing, FormatNumber(p.Longitude, 5, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault).ToString(nfi))
+                    ' Rounded to 5 decimals with a "." whatever the culture, e.g. 52.123456 becomes
+                    ' "52.12346".
+                    xtw.WriteElementString("lm", "latitude", Nothing, p.Latitude.ToString("F5", nfi))
+                    xtw.WriteElementString("lm", "longitude", Nothing, p.Longitude.ToString("F5", nfi))
                     xtw.WriteEndElement()
                     ' Every landmark gets the collection Text as its category; the category is
                     ' left out when Text is empty.

@@ -22,7 +22,7 @@ Public Class PioneerExporter
             Using fs As New FileStream(pois.FileName, FileMode.Create, FileAccess.Write, FileShare.Write)
                 Using writer As BinaryWriter = New BinaryWriter(fs)
                     writer.Write(CInt(&H5133DCA4))
-                    writer.Write(CInt(pois.Count - 1))
+                    writer.Write(CInt(pois.Count))
                     Dim i As Integer
                     For i = 0 To pois.Count - 1
                         Dim p As POI = pois(i)

@@ -20,9 +20,24 @@ Public Class ExportTests
     End Sub
 
     <Fact>
-    Sub Lmx_writes_a_landmark_per_point()
+    Sub Gpx_names_its_version_and_creator()
+        Dim gpx As XElement = XDocument.Load(Export(".gpx")).Root
+        Assert.Equal("1.1", gpx.Attribute("version").Value)
+        Assert.Contains("Copyright", gpx.Attribute("creator").Value)
+    End Sub
+
+    <Fact>
+    Sub Lmx_writes_a_landmark_per_point_with_a_dot_in_any_culture()
         Dim lm As XNamespace = "http://www.nokia.com/schemas/location/landmarks/1/0"
-        Dim marks = XDocument.Load(Export(".lmx")).Descendants(lm + "landmark").ToList()
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Dim file As String
+        Try
+            file = Export(".lmx")
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Dim marks = XDocument.Load(file).Descendants(lm + "landmark").ToList()
         Assert.Equal({"Cam A", "Cam B"}, marks.Select(Function(m) m.Element(lm + "name").Value))
         Assert.Equal({"52.37000", "40.25000"}, marks.Select(Function(m) m.Descendants(lm + "latitude").Single().Value))
         Assert.Equal({"4.89000", "-3.50000"}, marks.Select(Function(m) m.Descendants(lm + "longitude").Single().Value))
@@ -36,18 +51,20 @@ Public Class ExportTests
         pois(0).Angle = 90
         pois(0).Angle2 = 270
         Dim data As Byte() = File.ReadAllBytes(Export(".spb", pois))
-        Dim expected As Byte() = Bytes(&H5133DCA4, 1, CInt(4.89 * 8388608), CInt(52.37 * 8388608), CByte(2), CByte(50), CShort(602),
+        Dim expected As Byte() = Bytes(&H5133DCA4, 2, CInt(4.89 * 8388608), CInt(52.37 * 8388608), CByte(2), CByte(50), CShort(602),
                                        CInt(-3.5 * 8388608), CInt(40.25 * 8388608), CByte(2), CByte(50), CShort(0))
         Assert.Equal(expected, data)
     End Sub
 
     <Fact>
     Sub An_unwritable_file_ends_in_SaveError()
-        Dim exporter As BaseExporter = ExportFactory.CreateExporter(".OV2", eFileType.none)
-        Dim statuses As New List(Of saveStatus)
-        AddHandler exporter.ProgressStatus, Sub(sender, e) statuses.Add(e.Status)
-        Assert.False(exporter.Export(New POICollection With {.FileName = _folder}))
-        Assert.Equal({saveStatus.Saving, saveStatus.SaveError}, statuses.ToArray())
+        For Each extension As String In {".OV2", ".kml"}
+            Dim exporter As BaseExporter = ExportFactory.CreateExporter(extension, eFileType.none)
+            Dim statuses As New List(Of saveStatus)
+            AddHandler exporter.ProgressStatus, Sub(sender, e) statuses.Add(e.Status)
+            Assert.False(exporter.Export(New POICollection With {.FileName = _folder}))
+            Assert.Equal({saveStatus.Saving, saveStatus.SaveError}, statuses.ToArray())
+        Next
         Assert.Null(ExportFactory.CreateExporter(".xyz", eFileType.none))
     End Sub
 
