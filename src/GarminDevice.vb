@@ -129,8 +129,8 @@ Public Class GarminDevice
           End If
         Next
       Else
-        ' DeleteValue throws if LastDevice is absent, which makes Start fail through the catch.
-        RegKey.DeleteValue("LastDevice")
+        ' An absent LastDevice is simply set anew.
+        RegKey.DeleteValue("LastDevice", False)
         RegKey.SetValue("LastDevice", _POILoaderDeviceName)
         RegKey.SetValue("Directory", _temppath)
       End If

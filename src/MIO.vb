@@ -15,7 +15,7 @@ Public Class MIO
     End Enum
 
     ''' <summary>
-    ''' On failure oConn is left Nothing, and every later method here throws until OpenDB succeeds.
+    ''' On failure oConn is left Nothing and the error goes on to the caller.
     ''' </summary>
     Public Sub OpenDB(ByVal FileName As String)
         Try
@@ -29,6 +29,7 @@ Public Class MIO
             oConn.Open()
         Catch ex As Exception
             oConn = Nothing
+            Throw
         End Try
     End Sub
 
@@ -62,6 +63,7 @@ Public Class MIO
                     oFolders.Add(oFolder)
                 Loop
             End If
+            oDr.Close()
         End If
 
         Return oFolders
@@ -94,6 +96,7 @@ Public Class MIO
                     AddPOIToFolder(oPOI, Folders)
                 Loop
             End If
+            oDr.Close()
         End If
     End Sub
 
@@ -122,10 +125,11 @@ Public Class MIO
         oParam.Value = Data
         oCmd.Parameters.Add(oParam)
 
-        ' Any insert error is discarded, and the caller gets no sign that the row is missing.
+        ' An insert error goes on to the caller.
         Try
             oCmd.ExecuteNonQuery()
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -151,7 +155,7 @@ Public Class MIO
     End Sub
 
     ''' <summary>
-    ''' Deletes every row of the table. Errors are discarded.
+    ''' Deletes every row of the table. An error goes on to the caller.
     ''' </summary>
     Sub CleanupDB(ByVal Table As DBTables)
         Dim sTable As String
@@ -165,6 +169,7 @@ Public Class MIO
         Try
             oCmd.ExecuteNonQuery()
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 End Class

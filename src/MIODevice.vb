@@ -140,6 +140,7 @@ Public Class MIODevice
       IO.File.Copy(_igoTmppath, _igopath, True)
     Catch ex As Exception
       _resultCopyFiles = ex.Message
+      _mio.CloseDB()
       Return False
     End Try
 

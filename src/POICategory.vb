@@ -37,9 +37,9 @@ Public Class POIFolder
     Public i_Name As String = ""
 
     Sub New()
-        ' Field initializers, including i_GUI, run before this body, so the reseed only affects
-        ' numbers drawn after it.
+        ' Field initializers run before this body, so i_GUI is drawn again after the reseed.
         Randomize()
+        i_GUI = CInt(Rnd() * 32768)
     End Sub
 
     Function Pack() As Byte()
@@ -94,9 +94,8 @@ Public Class POIFolder
     End Function
 
     Sub Unpack(ByVal Data() As Byte)
-        ' The header up to the name length byte is 37 bytes, yet anything shorter than 47 is
-        ' ignored.
-        If Data.Length < 47 Then Exit Sub
+        ' The header up to the name length byte is 37 bytes; anything shorter is ignored.
+        If Data.Length < 37 Then Exit Sub
 
         Dim lStream As IO.MemoryStream = New IO.MemoryStream(Data)
         Dim bRead As IO.BinaryReader = New IO.BinaryReader(lStream)

@@ -179,8 +179,8 @@ Public Class POIConnect
             If driveLetter = "usb" Then
                 ScanUsbDll()
             Else
-                ' 95 is split over six brand checks: 95/6 rounds to 16 per step.
-                ScanRemovableDrives(New DriveInfo(driveLetter), 95)
+                ' 60 is split over six brand checks, so progress runs 40 to 90.
+                ScanRemovableDrives(New DriveInfo(driveLetter), 60)
             End If
         Catch ex As Exception
             If Not IsNothing(_log) Then
@@ -497,6 +497,7 @@ Public Class POIConnect
             ' CurrentMap.dat is searched across the whole drive, not only beside the .bif.
             currentMap = FindFile(drive.RootDirectory, "CurrentMap.dat")
             If IsNothing(currentMap) Then
+                ttFile.Close()
                 Return Nothing
             End If
             Dim currentMapFile = currentMap.OpenText()

@@ -89,7 +89,7 @@ Public Class Route66ASync
 
       b = Exporter.Export(pois)
 
-      ' Only an exception returns False. When Export returns False, nothing is copied.
+      ' When Export returns False, nothing is copied and False is returned.
       With pois
         If b Then
           'Copy to the device
@@ -106,6 +106,9 @@ Public Class Route66ASync
 
           activeSync.CopyFileToDevice(tmp + "\" + .Text + ".bmp", path + .Text + ".bmp", True)
           IO.File.Delete(tmp + "\" + .Text + ".bmp")
+        Else
+          IO.File.Delete(.FileName)
+          Return False
         End If
       End With
     Catch ex As Exception

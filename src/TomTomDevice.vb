@@ -240,6 +240,9 @@ Public Class TomTomActiveSyncDevice
                     stImg.Close()
                     activeSync.CopyFileToDevice(tempPath & "\" & .Text & ".bmp", Me._mapPath & .Text & ".bmp", True)
                     IO.File.Delete(tempPath & "\" & .Text & ".bmp")
+                Else
+                    IO.File.Delete(.FileName)
+                    Return False
                 End If
             End With
         Catch ex As Exception

@@ -18,6 +18,8 @@ Public Class iGO8
         File.Delete(_mapPath + "\content\speedcam\Speedcams.old")
         File.Move(_mapPath + "\content\speedcam\Speedcams.txt", _mapPath + "\content\speedcam\Speedcams.old")
       Catch ex As Exception
+        _resultCopyFiles = ex.Message
+        Return False
       End Try
     End If
 

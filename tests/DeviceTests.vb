@@ -157,6 +157,18 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
+    Sub MIO_database_keeps_short_folder_names_and_reports_failed_writes()
+        Dim folder As New POIFolder
+        folder.Unpack(New POIFolder With {.Name = "EU"}.Pack())
+        Assert.Equal("EU", folder.Name)
+        Dim db As New MIO
+        db.OpenDB(Path.Combine(NewFolder(), "empty.db"))
+        Assert.Throws(Of SQLiteException)(Sub() db.CleanupDB(MIO.DBTables.POIs))
+        Assert.Throws(Of SQLiteException)(Sub() db.SaveFolder(folder, 1))
+        db.CloseDB()
+    End Sub
+
+    <Fact>
     Sub Pioneer_is_found_by_its_update_file_and_gets_it_rewritten()
         Dim pioneer As PioneerDevice = New POIConnect(New Control).FindPioneer(_drive.Drive)
         Assert.Equal("Pioneer", pioneer.Brand)

@@ -39,13 +39,23 @@ Public Class StandInTests
     <Fact>
     Sub Devices_over_ActiveSync_get_their_files_on_the_unit()
         Dim unit As String = Nothing
-        For Each device As NavDevice In ScanActiveSyncUnit(unit)
+        Dim devices As List(Of NavDevice) = ScanActiveSyncUnit(unit)
+        For Each device As NavDevice In devices
             Assert.True(device.Start() AndAlso device.CopyFiles(Cams()) AndAlso device.Complete(), device.ResultCopyFiles)
         Next
         AssertCams(Import(Path.Combine(unit, "Storage Card/Europe/cams.ov2")))
         AssertCams(Import(Path.Combine(unit, "Storage Card/POIS/Europe/cams.csv")))
         Assert.Equal(Cams().imgBytes, File.ReadAllBytes(Path.Combine(unit, "Storage Card/Europe/cams.bmp")))
         Assert.Equal(Cams().imgBytes, File.ReadAllBytes(Path.Combine(unit, "Storage Card/POIS/Europe/cams.bmp")))
+        ' A collection whose temp file can't be written is not sent.
+        Dim blocked = {".ov2", ".csv"}.Select(Function(ext) Directory.CreateDirectory(Path.GetTempPath() & "blocked" & ext)).ToList()
+        Dim pois As POICollection = Cams()
+        pois.Text = "blocked"
+        For Each device As NavDevice In devices
+            Assert.True(device.Start())
+            Assert.False(device.CopyFiles(pois))
+        Next
+        blocked.ForEach(Sub(folder) folder.Delete())
     End Sub
 
     Private Shared Function ScanUsb() As GarminStreetPilotDevice
@@ -75,7 +85,9 @@ Public Class StandInTests
         Assert.True(garmin.CopyFiles(Cams()))
         AssertCams(Import(Path.Combine(Path.GetTempPath(), "garmin", "cams.csv")))
         ' Later runs find the settings and only point them at this device and folder again.
+        Registry.CurrentUser.OpenSubKey("Software\\GARMIN\\POILoader\\Settings", True).DeleteValue("LastDevice")
         Assert.True(garmin.Start(), garmin.ResultCopyFiles)
+        Assert.Equal("StreetPilot c340 (Unit ID 3456789012)", Registry.CurrentUser.OpenSubKey("Software\\GARMIN\\POILoader\\Settings").GetValue("LastDevice"))
 
         Registry.LocalMachine.DeleteSubKeyTree(POILoaderKey)
         Assert.False(garmin.Start())
