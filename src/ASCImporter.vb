@@ -16,12 +16,12 @@ Public Class ASCImporter
 
         Dim key As Integer = 1
 
-        Dim s As String
-        Dim s2() As String
-        Dim s3 As String
+        Dim line As String
+        Dim cols() As String
+        Dim name As String
         Dim x As Integer
-        Dim r As Double
-        Dim d As Double
+        Dim lon As Double
+        Dim lat As Double
 
 
 
@@ -32,55 +32,55 @@ Public Class ASCImporter
             OnProgressStatus(New ImportFactoryEventArgs(loadStatus.Loading, pois.FileName))
 
             Using sr As New StreamReader(pois.FileName, Encoding.Default)
-                s = sr.ReadLine
-                While s IsNot Nothing
+                line = sr.ReadLine
+                While line IsNot Nothing
                     ' Lines starting with ';' are comments. Lines of 10 characters or fewer are
                     ' skipped.
-                    If s.StartsWith(";") = False And s.Length > 10 Then
-                        s2 = s.Split(","c)
-                        s3 = ""
+                    If line.StartsWith(";") = False And line.Length > 10 Then
+                        cols = line.Split(","c)
+                        name = ""
                         ' A ';' among the first two comma fields marks the ';' form.
-                        If s2.Length >= 3 AndAlso Not (s2(0) & s2(1)).Contains(";") Then
+                        If cols.Length >= 3 AndAlso Not (cols(0) & cols(1)).Contains(";") Then
                             ' Example: "4.89,52.37,Cam A" gives longitude 4.89 and latitude 52.37.
                             ' Any remaining fields are rejoined with commas to form the name, and
                             ' double quotes are removed.
-                            r = Double.Parse(s2(0), nfi2)
-                            d = Double.Parse(s2(1), nfi2)
-                            For x = 2 To s2.Count - 1
-                                s3 &= s2(x)
-                                If x < s2.Count - 1 Then
-                                    s3 &= ","
+                            lon = Double.Parse(cols(0), nfi2)
+                            lat = Double.Parse(cols(1), nfi2)
+                            For x = 2 To cols.Count - 1
+                                name &= cols(x)
+                                If x < cols.Count - 1 Then
+                                    name &= ","
                                 End If
 
                             Next
-                            s3 = s3.Replace("""", "")
-                            pois.AddPOI(key, r, d, s3)
+                            name = name.Replace("""", "")
+                            pois.AddPOI(key, lon, lat, name)
                             key = key + 1
                         Else
                             ' This branch handles the ';' form, for example "4,89;52,37;Cam B", and
                             ' lines with fewer than three comma fields.
-                            s2 = s.Split(";"c)
-                            If s2.Length >= 3 Then
+                            cols = line.Split(";"c)
+                            If cols.Length >= 3 Then
                                 ' A value that fails to parse throws and ends the whole import
                                 ' with LoadError. Points added earlier stay in the collection.
-                                r = Double.Parse(s2(0), nfi)
-                                d = Double.Parse(s2(1), nfi)
-                                For x = 2 To s2.Count - 1
-                                    s3 &= s2(x)
-                                    If x < s2.Count - 1 Then
-                                        s3 &= ";"
+                                lon = Double.Parse(cols(0), nfi)
+                                lat = Double.Parse(cols(1), nfi)
+                                For x = 2 To cols.Count - 1
+                                    name &= cols(x)
+                                    If x < cols.Count - 1 Then
+                                        name &= ";"
                                     End If
 
                                 Next
-                                s3 = s3.Replace("""", "")
-                                pois.AddPOI(key, r, d, s3)
+                                name = name.Replace("""", "")
+                                pois.AddPOI(key, lon, lat, name)
                                 key = key + 1
 
                             End If
                         End If
 
                     End If
-                    s = sr.ReadLine
+                    line = sr.ReadLine
 
                     ' StreamReader reads ahead in buffers, so the base stream position, and with
                     ' it the progress, moves in buffer-sized jumps.

@@ -14,9 +14,9 @@ Public Class CSVImporter
 
         Dim skipHeader As Boolean = False
         Dim osForm As Navtype = Navtype.unknown
-        Dim POydX As Double = Double.MinValue
-        Dim POydY As Double = Double.MinValue
-        Dim POyName As String = String.Empty
+        Dim latitude As Double = Double.MinValue
+        Dim longitude As Double = Double.MinValue
+        Dim name As String = String.Empty
         Dim key As Integer = 1
 
 
@@ -42,25 +42,24 @@ Public Class CSVImporter
                         ' a point with Double.MinValue coordinates and an empty name.
                         Select Case (osForm)
                             Case Navtype.garmin, Navtype.navman
-                                POydY = Double.Parse(cols(0), nfi2)
-                                POydX = Double.Parse(cols(1), nfi2)
-                                POyName = cols(2).Replace("""", "")
+                                longitude = Double.Parse(cols(0), nfi2)
+                                latitude = Double.Parse(cols(1), nfi2)
+                                name = cols(2).Replace("""", "")
                             Case Navtype.navio
                                 ' GPS Name Longitude Latitude
-                                POyName = cols(0).Replace("""", "")
-                                POydY = Double.Parse(cols(1), nfi2)
-                                POydX = Double.Parse(cols(2), nfi2)
+                                name = cols(0).Replace("""", "")
+                                longitude = Double.Parse(cols(1), nfi2)
+                                latitude = Double.Parse(cols(2), nfi2)
 
                             Case Navtype.miomap
-                                POyName = cols(0).Replace("""", "")
-                                POydY = Double.Parse(cols(2), nfi2)
-                                POydX = Double.Parse(cols(3), nfi2)
+                                name = cols(0).Replace("""", "")
+                                longitude = Double.Parse(cols(2), nfi2)
+                                latitude = Double.Parse(cols(3), nfi2)
 
                         End Select
-                        ' AddPOI takes longitude first, so POydY becomes the longitude. It comes
-                        ' from column 0 for garmin and navman, column 1 for navio and column 2 for
-                        ' miomap.
-                        pois.AddPOI(key, POydY, POydX, POyName)
+                        ' The longitude comes from column 0 for garmin and navman, column 1 for
+                        ' navio and column 2 for miomap.
+                        pois.AddPOI(key, longitude, latitude, name)
                         key = key + 1
                     End If
                     line = sr.ReadLine

@@ -8,7 +8,6 @@ Public Class GPXImporter
     Public Overrides Function Import(ByVal pois As POICollection) As Boolean
         Dim nfi2 As New Globalization.NumberFormatInfo
         nfi2.NumberDecimalSeparator = "."
-        Dim nfi As Globalization.NumberFormatInfo = nfi2
         Dim n As Integer = 1
         MyBase.Import(pois)
         Try
@@ -30,14 +29,14 @@ Public Class GPXImporter
                 Dim qu = From item In gpx.Descendants("wpt") _
                  Select item
 
-                For Each placemark As XElement In qu
+                For Each waypoint As XElement In qu
                     ' A waypoint without a name element gets an empty name.
-                    Dim name As String = If(placemark.Element("name")?.Value, "")
-                    If placemark.Name.LocalName = "wpt" Then
+                    Dim name As String = If(waypoint.Element("name")?.Value, "")
+                    If waypoint.Name.LocalName = "wpt" Then
                         ' Both values are attributes parsed with '.' decimals. AddPOI takes lon
                         ' before lat.
-                        Dim lat As Double = Double.Parse(placemark.Attribute("lat").Value, nfi)
-                        Dim lon As Double = Double.Parse(placemark.Attribute("lon").Value, nfi)
+                        Dim lat As Double = Double.Parse(waypoint.Attribute("lat").Value, nfi2)
+                        Dim lon As Double = Double.Parse(waypoint.Attribute("lon").Value, nfi2)
                         pois.AddPOI(n, lon, lat, name)
                         n = n + 1
                     End If

@@ -74,8 +74,8 @@ Public Class KMLExporter
                         Try
                             Using fs As New FileStream(file, FileMode.Create, FileAccess.Write, FileShare.Write)
                                 'Create a binary writer to write the data
-                                Using reader As BinaryWriter = New BinaryWriter(fs)
-                                    reader.Write(ms.ToArray)
+                                Using writer As BinaryWriter = New BinaryWriter(fs)
+                                    writer.Write(ms.ToArray)
                                 End Using
                             End Using
                         Catch ex As Exception

@@ -11,7 +11,7 @@ Public Class PioneerExporter
     Public Overrides Function Export(ByVal pois As POICollection) As Boolean
         OnProgressStatus(New ExportFactoryEventArgs(saveStatus.Saving, pois.FileName))
         CreateFullPath(pois.FileName)
-        Dim Test As Integer = 8388608
+        Dim scale As Integer = 8388608
         Dim eView As Byte = 0
         Dim speed As Byte = 0
         Dim angle As Short
@@ -28,8 +28,8 @@ Public Class PioneerExporter
                         Dim p As POI = pois(i)
                         ' Coordinates are scaled by 8388608 before CInt, longitude first, e.g. 4.5
                         ' becomes 37748736.
-                        writer.Write(CInt(p.Longitude * Test))
-                        writer.Write(CInt(p.Latitude * Test))
+                        writer.Write(CInt(p.Longitude * scale))
+                        writer.Write(CInt(p.Latitude * scale))
                         ' Type and speed come from the group, so every record carries the same two
                         ' bytes; with no SortCam both stay 0.
                         If Not IsNothing(pois.GroupInfo.SortCam) Then

@@ -21,7 +21,7 @@ Public Class UPDImporter
         Dim iCountryCode As Byte
         Dim latitude As Double
         Dim longitude As Double
-        Dim dest As String = ""
+        Dim country As String = ""
         Dim bytedummy As Byte
         Dim Int16dummy As Int16
         Dim intdummy As Integer
@@ -61,19 +61,19 @@ Public Class UPDImporter
             ' Returns False with no LoadError or Finished event; Finally closes the file.
             If FileLength <= 0 Then Return False
             While offset < FileLength
-                ' Coordinates are in millionths of a degree, longitude first, e.g. 52370216 gives
+                ' Coordinates are in millionths of a degree, latitude first, e.g. 52370216 gives
                 ' 52.370216.
-                longitude = br.ReadInt32 / 1000000.0
                 latitude = br.ReadInt32 / 1000000.0
+                longitude = br.ReadInt32 / 1000000.0
                 bytedummy = br.ReadByte
                 bytedummy = br.ReadByte
                 Int16dummy = br.ReadInt16
                 iCountryCode = br.ReadByte
                 ' Codes missing from the table leave the country empty.
                 If Countries.ContainsKey(CInt(iCountryCode)) Then
-                    dest = Countries.Item(iCountryCode)
+                    country = Countries.Item(iCountryCode)
                 Else
-                    dest = ""
+                    country = ""
                 End If
 
                 'dummy bytes
@@ -93,7 +93,7 @@ Public Class UPDImporter
                 itemNumber += 1
                 ' Each POI is named "PH Item n" with n counting from 1, and the id is passed as a
                 ' string.
-                pois.AddPOI(latitude, longitude, "PH Item " & itemNumber.ToString, Nothing, Nothing, dest, Nothing, Nothing, Nothing, Nothing, CStr(id), Nothing, PoiItemStatus.unchanged)
+                pois.AddPOI(longitude, latitude, "PH Item " & itemNumber.ToString, Nothing, Nothing, country, Nothing, Nothing, Nothing, Nothing, CStr(id), Nothing, PoiItemStatus.unchanged)
 
                 id += 1
                 DoReportProgress(offset, FileLength)

@@ -12,16 +12,12 @@ Public Class iGOImporter
         Dim nfi2 As New Globalization.NumberFormatInfo
         nfi2.NumberDecimalSeparator = "."
 
-        Dim nfi As New Globalization.NumberFormatInfo
-        nfi.NumberDecimalSeparator = "."
-
         Dim key As Integer = 1
 
-        Dim s As String
-        Dim s2() As String
-        Dim s3 As String
-        Dim r As Double
-        Dim d As Double
+        Dim line As String
+        Dim cols() As String
+        Dim lon As Double
+        Dim lat As Double
         MyBase.Import(pois)
 
 
@@ -29,28 +25,27 @@ Public Class iGOImporter
             OnProgressStatus(New ImportFactoryEventArgs(loadStatus.Loading, pois.FileName))
 
             Using sr As New StreamReader(pois.FileName, Encoding.Default)
-                ' In an empty file s is Nothing, so ToLower below throws and the import reports
+                ' In an empty file line is Nothing, so ToLower below throws and the import reports
                 ' LoadError.
-                s = sr.ReadLine
-                If s.ToLower.Contains("speed") = False Or s.ToLower.Contains("direction") = False Or s.ToLower.Contains("dirtype") = False Then
+                line = sr.ReadLine
+                If line.ToLower.Contains("speed") = False Or line.ToLower.Contains("direction") = False Or line.ToLower.Contains("dirtype") = False Then
                     Throw New Exception
                 End If
-                s = sr.ReadLine
+                line = sr.ReadLine
 
-                While s IsNot Nothing
+                While line IsNot Nothing
 
-                    s2 = s.Split(","c)
-                    s3 = ""
+                    cols = line.Split(","c)
                     ' Lines with any other number of fields are skipped without notice. That
                     ' includes lines whose text contains an extra comma.
-                    If s2.Length = 6 Then
-                        r = Double.Parse(s2(0), nfi2)
-                        d = Double.Parse(s2(1), nfi2)
+                    If cols.Length = 6 Then
+                        lon = Double.Parse(cols(0), nfi2)
+                        lat = Double.Parse(cols(1), nfi2)
 
-                        pois.AddPOI(key, r, d, "")
+                        pois.AddPOI(key, lon, lat, "")
                         key = key + 1
                     End If
-                    s = sr.ReadLine
+                    line = sr.ReadLine
 
 
                     DoReportProgress(sr.BaseStream.Position, sr.BaseStream.Length)
