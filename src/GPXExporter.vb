@@ -19,7 +19,7 @@ Public Class GPXExporter
             Using xtw As New XmlTextWriter(pois.FileName, System.Text.Encoding.Default)
 
                 xtw.Indentation = 4
-                xtw.IndentChar = CChar(" ")
+                xtw.IndentChar = " "c
                 xtw.Formatting = Formatting.Indented
                 xtw.WriteStartDocument()
 

@@ -98,11 +98,11 @@ Public Class GarminDevice
       If IsNothing(RegKey) Then
         RegKey = Registry.CurrentUser.CreateSubKey("Software\\GARMIN\\POILoader\\Settings")
 
-        Dim ar As String() = My.Resources.Garmin2530.ToString.Split(vbCr)
+        Dim ar As String() = My.Resources.Garmin2530.Split(vbCr)
         For Each line As String In ar
           Dim words() As String = line.Split("=")
-          Dim name As String = words(0).ToString.Replace(vbLf, "").Replace(vbCrLf, "").Trim(""""c)
-          Dim val As String = words(1).ToString.Trim(""""c)
+          Dim name As String = words(0).Replace(vbLf, "").Replace(vbCrLf, "").Trim(""""c)
+          Dim val As String = words(1).Trim(""""c)
           ' "hex:" values are comma-separated numbers stored as a binary value. Each one must
           ' fit in a Byte.
           If val.Contains("hex:") Then
@@ -200,9 +200,6 @@ Public Class GarminDevice
 
         DoNotifyProgress(95)
 
-        If poiLoader.HasExited Then
-          Dim res As Integer = poiLoader.ExitCode
-        End If
         poiLoader.Close()
 
         DoNotifyProgress(99)

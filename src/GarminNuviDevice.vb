@@ -45,7 +45,7 @@ Public Class GarminNuviDevice
 
     Catch ex As Exception
       If Not IsNothing(log) Then
-        log.Debug(String.Format("GarminNuviNew() - failure"), ex)
+        log.Debug("GarminNuviNew() - failure", ex)
       End If
     End Try
 

@@ -28,7 +28,7 @@ Public Class KMLExporter
                 Using xtw As New XmlTextWriter(ms, System.Text.Encoding.Default)
 
                     xtw.Indentation = 4
-                    xtw.IndentChar = CChar(" ")
+                    xtw.IndentChar = " "c
                     xtw.Formatting = Formatting.Indented
                     xtw.WriteStartDocument()
 
@@ -71,16 +71,12 @@ Public Class KMLExporter
                         zip.WriteZipAndClose()
                     Else
                         'Create a FileStream to your file
-                        Try
-                            Using fs As New FileStream(file, FileMode.Create, FileAccess.Write, FileShare.Write)
-                                'Create a binary writer to write the data
-                                Using writer As BinaryWriter = New BinaryWriter(fs)
-                                    writer.Write(ms.ToArray)
-                                End Using
+                        Using fs As New FileStream(file, FileMode.Create, FileAccess.Write, FileShare.Write)
+                            'Create a binary writer to write the data
+                            Using writer As BinaryWriter = New BinaryWriter(fs)
+                                writer.Write(ms.ToArray)
                             End Using
-                        Catch ex As Exception
-                            Throw
-                        End Try
+                        End Using
                     End If
                     OnProgressStatus(New ExportFactoryEventArgs(saveStatus.Finished, pois.Text))
                 End Using

@@ -18,7 +18,7 @@ Public Class LMXExporter
             Using xtw As New XmlTextWriter(pois.FileName, System.Text.Encoding.UTF8)
 
                 xtw.Indentation = 4
-                xtw.IndentChar = CChar(" ")
+                xtw.IndentChar = " "c
                 xtw.Formatting = Formatting.Indented
                 xtw.WriteStartDocument()
 

@@ -126,11 +126,7 @@ Public Class MIO
         oCmd.Parameters.Add(oParam)
 
         ' An insert error goes on to the caller.
-        Try
-            oCmd.ExecuteNonQuery()
-        Catch ex As Exception
-            Throw
-        End Try
+        oCmd.ExecuteNonQuery()
     End Sub
 
     ''' <summary>
@@ -166,10 +162,6 @@ Public Class MIO
         End If
 
         Dim oCmd As New SQLiteCommand("DELETE FROM " & sTable, oConn)
-        Try
-            oCmd.ExecuteNonQuery()
-        Catch ex As Exception
-            Throw
-        End Try
+        oCmd.ExecuteNonQuery()
     End Sub
 End Class

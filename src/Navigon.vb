@@ -48,9 +48,8 @@ Public Class Navigon
   ''' </summary>
   Public Overrides Function CopyFiles(ByVal pois As POICollection) As Boolean
     _resultCopyFiles = ""
-    Dim b As Boolean = False
 
-    Return b
+    Return False
   End Function
 
 End Class

@@ -39,7 +39,7 @@ Public Class POIConnect
     ''' </summary>
     Public Function FindGarminNuvi(ByVal drive As DriveInfo) As GarminNuviDevice
         If Not IsNothing(_log) Then
-            _log.Debug(String.Format("FindGarminNuvi() - Scanning"))
+            _log.Debug("FindGarminNuvi() - Scanning")
         End If
         Dim oDev As GarminNuviDevice = Nothing
         Dim xml As FileInfo = FindFile(drive.RootDirectory, "GarminDevice.xml")
@@ -60,7 +60,7 @@ Public Class POIConnect
     ''' </summary>
     Public Function FindMIO(ByVal drive As DriveInfo) As MIODevice
         If Not IsNothing(_log) Then
-            _log.Debug(String.Format("FindMIO() - Scanning"))
+            _log.Debug("FindMIO() - Scanning")
         End If
         Dim oDev As MIODevice = Nothing
         Dim LICENSEDB As FileInfo = FindFile(drive.RootDirectory, "LICENSE.DB")
@@ -415,7 +415,7 @@ Public Class POIConnect
             End If
         Catch ex As Exception
             If Not IsNothing(_log) Then
-                _log.Debug(String.Format("ScanUSB() - Failure"), ex)
+                _log.Debug("ScanUSB() - Failure", ex)
             End If
         End Try
     End Sub
@@ -445,7 +445,7 @@ Public Class POIConnect
 
     Public Function FindPioneer(ByVal drive As DriveInfo) As PioneerDevice
         If Not IsNothing(_log) Then
-            _log.Debug(String.Format("Pioneer() - Scanning"))
+            _log.Debug("Pioneer() - Scanning")
         End If
         Dim oDev As PioneerDevice = Nothing
         Dim speedcamPath As String = drive.RootDirectory.ToString & "\POI\speedcam\"
@@ -463,7 +463,7 @@ Public Class POIConnect
     ''' </summary>
     Public Function FindR66(ByVal drive As DriveInfo) As Route66
         If Not IsNothing(_log) Then
-            _log.Debug(String.Format("Route66() - Scanning"))
+            _log.Debug("Route66() - Scanning")
         End If
         Dim oDev As Route66 = Nothing
         Dim R66File As FileInfo = FindFile(drive.RootDirectory, "R66*.exe")
@@ -487,10 +487,9 @@ Public Class POIConnect
         Dim currentMap As FileInfo
 
         If Not IsNothing(_log) Then
-            _log.Debug(String.Format("FindTomTomGo() - Scanning"))
+            _log.Debug("FindTomTomGo() - Scanning")
         End If
         Dim oDev As TomTomGoDevice = Nothing
-        tt = Nothing
         tt = FindFile(drive.RootDirectory, "tt*.bif")
         If Not tt Is Nothing Then
             Dim ttFile = tt.OpenText()
@@ -517,7 +516,7 @@ Public Class POIConnect
         Dim iGo As FileInfo
 
         If Not IsNothing(_log) Then
-            _log.Debug(String.Format("FindiGo() - Scanning"))
+            _log.Debug("FindiGo() - Scanning")
         End If
         Dim oDev As iGO8 = Nothing
         iGo = FindFile(drive.RootDirectory, "iGo.exe")

@@ -21,8 +21,8 @@ Public Class PioneerExporter
         Try
             Using fs As New FileStream(pois.FileName, FileMode.Create, FileAccess.Write, FileShare.Write)
                 Using writer As BinaryWriter = New BinaryWriter(fs)
-                    writer.Write(CInt(&H5133DCA4))
-                    writer.Write(CInt(pois.Count))
+                    writer.Write(&H5133DCA4)
+                    writer.Write(pois.Count)
                     Dim i As Integer
                     For i = 0 To pois.Count - 1
                         Dim p As POI = pois(i)
@@ -55,7 +55,6 @@ Public Class PioneerExporter
                         hasSecondAngle = 0
                         If p.Angle > 0 Then angle = p.Angle
                         If p.Angle > 0 AndAlso p.Angle2 > 0 Then hasSecondAngle = 1
-                        angleData = 0
                         ' Bit 9 flags a second angle and the low bits hold the first, e.g. 90 with
                         ' a second angle gives 512 + 90 = 602.
                         angleData = CShort(hasSecondAngle << 9)

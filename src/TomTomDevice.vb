@@ -20,7 +20,7 @@ Public MustInherit Class TomTomDevice
                 While Not line Is Nothing
                     If readValues Then
                         ' In questo caso sono sulla sezione informazioni
-                        splitted = line.Split(CChar("="))
+                        splitted = line.Split("="c)
                         If splitted.Length > 1 AndAlso Not String.IsNullOrEmpty(splitted(1)) Then
                             ' A repeated key makes Add throw. The Catch below then skips the rest,
                             ' so the map path is never read.
@@ -62,7 +62,7 @@ Public MustInherit Class TomTomDevice
             ' Failures are only logged, and only when a logger is given. The object is still built
             ' with whatever fields were read.
             If Not IsNothing(log) Then
-                log.Debug(String.Format("TomTomNew() - failure"), ex)
+                log.Debug("TomTomNew() - failure", ex)
             End If
         Finally
             If Not IsNothing(bifStream) Then bifStream.Close()
@@ -248,7 +248,6 @@ Public Class TomTomActiveSyncDevice
         Catch ex As Exception
             Me._resultCopyFiles = ex.Message
             Return False
-        Finally
         End Try
         Return True
     End Function

@@ -70,7 +70,7 @@ Public Class UPDImporter
                 Int16dummy = br.ReadInt16
                 iCountryCode = br.ReadByte
                 ' Codes missing from the table leave the country empty.
-                If Countries.ContainsKey(CInt(iCountryCode)) Then
+                If Countries.ContainsKey(iCountryCode) Then
                     country = Countries.Item(iCountryCode)
                 Else
                     country = ""

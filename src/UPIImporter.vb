@@ -9,8 +9,7 @@ Public Class UPIImporter
     Inherits BaseImporter
 
     Private Function UnicodeToString(ByVal strData As Byte()) As String
-        Dim sR As String = Encoding.Unicode.GetString(strData)
-        Return sR
+        Return Encoding.Unicode.GetString(strData)
     End Function
 
     ''' <summary>
@@ -154,8 +153,7 @@ Public Class UPOIImporter
     Inherits BaseImporter
 
     Private Function UnicodeToString(ByVal strData As Byte()) As String
-        Dim sR As String = Encoding.Unicode.GetString(strData)
-        Return sR
+        Return Encoding.Unicode.GetString(strData)
     End Function
 
     ''' <summary>
