@@ -24,7 +24,7 @@ Public Class Route66
       Dim bytearray As Byte() = Nothing
       Dim i As Integer = 0
 
-      While i <= 3
+      While i < offsetByte
         prefsStream.ReadByte()
         i += 1
       End While

@@ -52,7 +52,7 @@ Public Class Route66ASync
       Dim bytearray As Byte() = Nothing
       Dim i As Integer = 0
 
-      While i <= 3
+      While i < offsetByte
         prefsStream.ReadByte()
         i += 1
       End While

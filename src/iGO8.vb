@@ -13,10 +13,10 @@ Public Class iGO8
 
   Public Overrides Function Start() As Boolean
     'Delete old speedcams
-    If File.Exists(_mapPath + "\content\speedcam\Speedcams.txt") Then
+    If File.Exists(_mapPath + speedcamPath + "Speedcams.txt") Then
       Try
-        File.Delete(_mapPath + "\content\speedcam\Speedcams.old")
-        File.Move(_mapPath + "\content\speedcam\Speedcams.txt", _mapPath + "\content\speedcam\Speedcams.old")
+        File.Delete(_mapPath + speedcamPath + "Speedcams.old")
+        File.Move(_mapPath + speedcamPath + "Speedcams.txt", _mapPath + speedcamPath + "Speedcams.old")
       Catch ex As Exception
         _resultCopyFiles = ex.Message
         Return False
@@ -57,7 +57,7 @@ Public Class iGO8
 
     Try
       If Not IsNothing(GroupInfo) Then
-        Dim pn As String = _mapPath + "\content\speedcam\Speedcams.txt"
+        Dim pn As String = _mapPath + speedcamPath + "Speedcams.txt"
         ' Camera type is 1 by default, 2 for traffic and 4 for section cameras.
         Dim camtype As Integer = 1
 
