@@ -12,8 +12,8 @@ Public Class CSVImporter
         Dim nfi2 As New Globalization.NumberFormatInfo
         nfi2.NumberDecimalSeparator = "."
 
-        Dim skipHeader As Boolean = False
-        Dim osForm As Navtype = Navtype.unknown
+        Dim layoutKnown As Boolean = False
+        Dim layout As Navtype = Navtype.unknown
         Dim latitude As Double = Double.MinValue
         Dim longitude As Double = Double.MinValue
         Dim name As String = String.Empty
@@ -33,14 +33,14 @@ Public Class CSVImporter
                     If line.StartsWith(";") = False And line.Length > 10 Then
                         ' Only the first non-comment line longer than 10 characters decides the
                         ' layout. Every later line is split using that layout.
-                        If skipHeader = False Then
-                            osForm = TestLineFormat(line)
-                            skipHeader = True
+                        If layoutKnown = False Then
+                            layout = TestLineFormat(line)
+                            layoutKnown = True
                         End If
                         Dim cols As String() = line.Split(","c)
                         ' If the layout is unknown, no case assigns anything. Each line then adds
                         ' a point with Double.MinValue coordinates and an empty name.
-                        Select Case (osForm)
+                        Select Case (layout)
                             Case Navtype.garmin, Navtype.navman
                                 longitude = Double.Parse(cols(0), nfi2)
                                 latitude = Double.Parse(cols(1), nfi2)

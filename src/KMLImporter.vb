@@ -65,7 +65,7 @@ Public Class KMLImporter
                                      Select item
 
                     ' Counting runs the query once just to get the progress total.
-                    Dim z As Integer = qu.Count
+                    Dim count As Integer = qu.Count
                     For Each placemark As XElement In qu
                         Dim visibility As Int16 = -1
                         Dim longi As Double
@@ -85,13 +85,13 @@ Public Class KMLImporter
                         End If
                         ' The coordinates text is "lon,lat[,alt]". A Placemark without a Point
                         ' element, such as a line or polygon, throws here and aborts the import.
-                        Dim r As String() = placemark.Element("Point").Element("coordinates").Value.Split(","c)
-                        lat = Double.Parse(r(1), nfi2)
-                        longi = Double.Parse(r(0), nfi2)
+                        Dim coordinates As String() = placemark.Element("Point").Element("coordinates").Value.Split(","c)
+                        lat = Double.Parse(coordinates(1), nfi2)
+                        longi = Double.Parse(coordinates(0), nfi2)
 
                         pois.AddPOI(n, longi, lat, name)
                         ' Progress counts placemarks, not bytes.
-                        DoReportProgress(n, z)
+                        DoReportProgress(n, count)
 
                         n = n + 1
                     Next

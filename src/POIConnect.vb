@@ -221,9 +221,9 @@ Public Class POIConnect
                             End If
                         End If
                         Dim streamCurrentMap As IO.Stream = ActiveSync.CopyStreamFromDevice(sCurrentMapFp)
-                        Dim sr2 = New StreamReader(streamTTNavigator)
-                        Dim sr = New StreamReader(streamCurrentMap)
-                        Dim device As New TomTomActiveSyncDevice(sr2, sr, Nothing)
+                        Dim bifReader = New StreamReader(streamTTNavigator)
+                        Dim mapReader = New StreamReader(streamCurrentMap)
+                        Dim device As New TomTomActiveSyncDevice(bifReader, mapReader, Nothing)
                         device.ScannedOn = ScanTypes.activesync
                         Devices.Add(device)
                         Trace.TraceInformation(My.Resources.POIConnect.DeviceFound & ": " & device.DeviceName)
@@ -246,8 +246,8 @@ Public Class POIConnect
                             End If
                         End If
                         Dim streamCurrentMap As IO.Stream = ActiveSync.CopyStreamFromDevice(sCurrentMapFp)
-                        Dim sr = New StreamReader(streamCurrentMap)
-                        Dim device As New TomTomActiveSyncDevice(Nothing, sr, Nothing)
+                        Dim mapReader = New StreamReader(streamCurrentMap)
+                        Dim device As New TomTomActiveSyncDevice(Nothing, mapReader, Nothing)
                         device.ScannedOn = ScanTypes.activesync
                         Devices.Add(device)
                         Trace.TraceInformation(My.Resources.POIConnect.DeviceFound & ": " & device.DeviceName)
